@@ -755,7 +755,7 @@ Public Class Form1
                     ElseIf Now.DayOfWeek = DayOfWeek.Friday Then
                         JoursEng = "vendredi"
                     ElseIf Now.DayOfWeek = DayOfWeek.Saturday Then
-                        JoursEng = "samdi"
+                        JoursEng = "samedi"
                     ElseIf Now.DayOfWeek = DayOfWeek.Sunday Then
                         JoursEng = "dimanche"
                     End If
