@@ -14,7 +14,6 @@ Public Class JobTests
     Private Service As Process
 
     Public Sub New()
-        System.IO.File.Delete(StatePath)
         System.IO.File.Delete(LogPath)
     End Sub
 
@@ -44,7 +43,9 @@ Public Class JobTests
         End Using
     End Sub
 
+    ''' <summary>Starts the program with no state.my left from an earlier start.</summary>
     Private Sub StartProgram()
+        System.IO.File.Delete(StatePath)
         Service = Process.Start(New ProcessStartInfo("mono", "EacService.exe") With {.WorkingDirectory = Folder, .UseShellExecute = False})
     End Sub
 
