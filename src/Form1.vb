@@ -199,7 +199,7 @@ Public Class Form1
 
 
         Me.Hide()
-        If LireINI("GENERAL", "Actif") = 1 Then
+        If Val(LireINI("GENERAL", "Actif")) = 1 Then
 
             ' The watched folder is the startup folder, where EacRecorder.ini, state.my and
             ' language.lng all sit.
@@ -852,7 +852,7 @@ Public Class Form1
     ''' </summary>
     Private Sub FileSystemWatch_Changed(ByVal sender As Object, ByVal e As System.IO.FileSystemEventArgs) Handles FileSystemWatch.Changed
 
-        If LireINI("GENERAL", "Actif") = 0 Then
+        If Val(LireINI("GENERAL", "Actif")) = 0 Then
 
             ' The stop is recorded in state.my before exiting.
             WState("LASTERROR", "Service", "Stopped")
