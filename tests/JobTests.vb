@@ -43,15 +43,23 @@ Public Class JobTests
         End Using
     End Sub
 
-    ''' <summary>Starts the program with no state.my left from an earlier start.</summary>
-    Private Sub StartProgram()
+    ''' <summary>
+    ''' Starts the program with no state.my left from an earlier start. With daysAhead, its clock
+    ''' runs that many days ahead, through libfaketime.
+    ''' </summary>
+    Private Sub StartProgram(Optional daysAhead As Integer = 0)
         System.IO.File.Delete(StatePath)
-        Service = Process.Start(New ProcessStartInfo("mono", "EacService.exe") With {.WorkingDirectory = Folder, .UseShellExecute = False})
+        Dim start As New ProcessStartInfo("mono", "EacService.exe") With {.WorkingDirectory = Folder, .UseShellExecute = False}
+        If daysAhead > 0 Then
+            start.EnvironmentVariables("LD_PRELOAD") = "/usr/lib/x86_64-linux-gnu/faketime/libfaketime.so.1"
+            start.EnvironmentVariables("FAKETIME") = $"+{daysAhead}d"
+        End If
+        Service = Process.Start(start)
     End Sub
 
     ''' <summary>Starts the program and waits until it reports Started.</summary>
-    Private Sub StartService()
-        StartProgram()
+    Private Sub StartService(Optional daysAhead As Integer = 0)
+        StartProgram(daysAhead)
         Assert.True(WaitUntil(Function() Contents(StatePath).Contains("Service=Started"), 15))
     End Sub
 
@@ -104,6 +112,15 @@ Public Class JobTests
         ' The next tick still matches the minute, but the 61 s lock launches nothing more.
         Threading.Thread.Sleep(6000)
         Assert.Single(Launches())
+        ' Saturday too, with the program's clock moved to the coming Saturday.
+        Service.Kill()
+        Service.WaitForExit()
+        System.IO.File.Delete(LogPath)
+        WaitForFreshMinute()
+        WriteIni(1, 1, 0, "SAMEDI-PLAGE3")
+        StartService(DayOfWeek.Saturday - Now.DayOfWeek)
+        Assert.True(WaitUntil(Function() Launches().Length > 0, 10))
+        Assert.Equal({"/joursamedi /plage3"}, Launches())
     End Sub
 
     <Fact>
