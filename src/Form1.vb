@@ -802,10 +802,9 @@ Public Class Form1
     Function LireINI(ByVal Entete As String, ByVal Variable As String) As String
         Dim Chaine As String = ""
         Try
-            Dim ret As Integer
             ' The buffer holds 1024 * 32 = 32768 characters; longer values are cut to fit.
             Dim sb As New StringBuilder(MAX_ENTRY)
-            ret = GetPrivateProfileString(Entete, Variable, Chaine, sb, MAX_ENTRY, Fichier)
+            GetPrivateProfileString(Entete, Variable, Chaine, sb, MAX_ENTRY, Fichier)
             Return sb.ToString
         Catch
             Return Chaine
@@ -818,9 +817,8 @@ Public Class Form1
     Function LireLANG(ByVal Entete As String, ByVal Variable As String) As String
         Dim Chaine As String = ""
         Try
-            Dim ret As Integer
             Dim sb As New StringBuilder(MAX_ENTRYLANG)
-            ret = GetPrivateProfileStringB(Entete, Variable, Chaine, sb, MAX_ENTRYLANG, FichierLang)
+            GetPrivateProfileStringB(Entete, Variable, Chaine, sb, MAX_ENTRYLANG, FichierLang)
             Return sb.ToString
 
         Catch
