@@ -189,7 +189,6 @@ Public Class Form1
     ''' status writes never trigger a reload.
     ''' </summary>
     Private FichierA As String = Application.StartupPath & "\state.my"
-    Private File As String = Application.StartupPath & "\EacRecorder.ini"
 
     ''' <summary>
     ''' The form stays hidden. Day codes "1" to "6" and "0" follow DayOfWeek numbering, Monday 1
