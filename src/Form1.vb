@@ -176,12 +176,6 @@ Public Class Form1
 
     Private FichierLang As String = Application.StartupPath & "\language.lng"
 
-    Private Declare Function GetPrivateProfileStringB Lib "kernel32" Alias _
-       "GetPrivateProfileStringA" (ByVal lpApplicationName As String, ByVal _
-       lpKeyName As String, ByVal lpDefault As String, ByVal _
-       lpReturnedString As StringBuilder, ByVal nSize As Integer, ByVal _
-       lpFileName As String) As Integer
-
     Private Const MAX_ENTRYLANG As Integer = (1024 * 32)
 
     ''' <summary>
@@ -817,7 +811,7 @@ Public Class Form1
         Dim Chaine As String = ""
         Try
             Dim sb As New StringBuilder(MAX_ENTRYLANG)
-            GetPrivateProfileStringB(Entete, Variable, Chaine, sb, MAX_ENTRYLANG, FichierLang)
+            GetPrivateProfileString(Entete, Variable, Chaine, sb, MAX_ENTRYLANG, FichierLang)
             Return sb.ToString
 
         Catch
@@ -886,13 +880,6 @@ Public Class Form1
                               ByVal lpString As String, _
                               ByVal lpFileName As String) As Long
 
-    Private Declare Function WritePrivateProfileStringB Lib "kernel32.dll" Alias _
-     "WritePrivateProfileStringA" _
-                              (ByVal lpApplicationName As String, _
-                               ByVal lpKeyName As String, _
-                               ByVal lpString As String, _
-                               ByVal lpFileName As String) As Long
-
     ''' <summary>
     ''' Writes a key to state.my. Returns True when the API call returns nonzero.
     ''' </summary>
@@ -908,7 +895,7 @@ Public Class Form1
     Public Function WriteINI(ByVal Section As String, ByVal Cle As String, _
                       ByVal Valeur As String) As Boolean
 
-        WriteINI = 0 <> WritePrivateProfileStringB(Section, Cle, Valeur, Fichier)
+        WriteINI = 0 <> WritePrivateProfileString(Section, Cle, Valeur, Fichier)
     End Function
 
     Private Sub WaitStop_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles WaitStop.Tick
