@@ -182,7 +182,7 @@ Public Class Form1
     ''' State file written by WState. Its extension keeps it outside the watcher's *.ini filter, so
     ''' status writes never trigger a reload.
     ''' </summary>
-    Private FichierA As String = Application.StartupPath & "\state.my"
+    Private FichierEtat As String = Application.StartupPath & "\state.my"
 
     ''' <summary>
     ''' The form stays hidden. Day codes "1" to "6" and "0" follow DayOfWeek numbering, Monday 1
@@ -886,7 +886,7 @@ Public Class Form1
     Public Function WState(ByVal Section As String, _
                       ByVal Cle As String, _
                       ByVal Valeur As String) As Boolean
-        WState = 0 <> WritePrivateProfileString(Section, Cle, Valeur, FichierA)
+        WState = 0 <> WritePrivateProfileString(Section, Cle, Valeur, FichierEtat)
     End Function
 
     ''' <summary>
