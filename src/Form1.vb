@@ -757,7 +757,7 @@ Public Class Form1
                     ' is joined directly to /jour, for example "/jourmardi /plage3".
                     Shell(Application.StartupPath & "\EacRecorder.exe /jour" & JoursEng & " /plage" & Plage)
 
-                    ' One-shot lock. NoCheckAgain_Elapsed turns it off after 61 s.
+                    ' One-shot lock. NoCheckAgain_Tick turns it off after 61 s.
                     NoCheckAgain.Enabled = True
 
                 End If
@@ -831,7 +831,7 @@ Public Class Form1
         End If
     End Sub
 
-    Private Sub NoCheckAgain_Elapsed(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles NoCheckAgain.Tick
+    Private Sub NoCheckAgain_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles NoCheckAgain.Tick
         ' Ends the 61 s lock set after a launch, so the next matching minute can fire again.
         NoCheckAgain.Enabled = False
     End Sub
